@@ -72,10 +72,10 @@ Public Class clsLog
             _logLevel = 2
             Exit Sub
         End If
+        ' A missing value compares equal to "" here, so both a missing and an empty value end
+        ' up at 2.
+        If CType(curGeneralSettings.GetValue("SMSServiceLogLevel"), String) = "" Then _logLevel = 2 : Exit Sub
         _logLevel = CType(curGeneralSettings.GetValue("SMSServiceLogLevel"), Integer)
-        ' A missing value converts to 0 on the line above and compares equal to "" here, so
-        ' both a missing and an empty value end up at 2.
-        If CType(curGeneralSettings.GetValue("SMSServiceLogLevel"), String) = "" Then _logLevel = 2
     End Sub
 
     Public Property FileSize() As Long

@@ -72,6 +72,7 @@ Public Class clsLogTests
 
     <Theory>
     <InlineData(Nothing, "0,1,2")>
+    <InlineData("", "0,1,2")>
     <InlineData(1, "0,1")>
     <InlineData(0, "0")>
     Public Sub InitReadsThresholdFromRegistry(ByVal value As Object, ByVal expected As String)
