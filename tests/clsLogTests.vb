@@ -91,14 +91,14 @@ Public Class clsLogTests
         log.Log("first")
         log.Log("second", "Mod", clsLog._logLevelType.MessageType)
 
-        Dim name As String = Path.GetFileName(LogFiles()(0))
-        Assert.Matches("^my_[^/: .]+\.log$", name)
-        Assert.EndsWith(name, log.FileName)
-        Assert.Equal("ModuleName/FileName; Date Time   ;    Loglevel;   Message", File.ReadAllLines(LogFiles()(0))(0))
-        Dim lines As String() = Entries()
-        Assert.Equal(2, lines.Length)
-        Assert.Matches("^App;[^;]+;1;first$", lines(0))
-        Assert.Matches("^Mod;[^;]+;2;second$", lines(1))
+        Dim logFile As String = LogFiles().Single()
+        Assert.Matches("^my_[^/: .]+\.log$", Path.GetFileName(logFile))
+        Assert.EndsWith(Path.GetFileName(logFile), log.FileName)
+        Dim lines As String() = File.ReadAllLines(logFile)
+        Assert.Equal(3, lines.Length)
+        Assert.Equal("ModuleName/FileName; Date Time   ;    Loglevel;   Message", lines(0))
+        Assert.Matches("^App;[^;]+;1;first$", lines(1))
+        Assert.Matches("^Mod;[^;]+;2;second$", lines(2))
     End Sub
 
     <Fact>
