@@ -74,8 +74,9 @@ Public Class clsLog
         End If
         ' A missing value compares equal to "" here, so both a missing and an empty value end
         ' up at 2.
-        If CType(curGeneralSettings.GetValue("SMSServiceLogLevel"), String) = "" Then _logLevel = 2 : Exit Sub
+        If CType(curGeneralSettings.GetValue("SMSServiceLogLevel"), String) = "" Then _logLevel = 2 : curGeneralSettings.Close() : Exit Sub
         _logLevel = CType(curGeneralSettings.GetValue("SMSServiceLogLevel"), Integer)
+        curGeneralSettings.Close()
     End Sub
 
     Public Property FileSize() As Long
@@ -211,6 +212,8 @@ Public Class clsLog
                     newFNameApp.Append(fi.Extension)
                     FName = fi.DirectoryName & "\" & newFNameApp.ToString
                     _psFileName = FName
+                    ' The new file starts with the same header line as the first one.
+                    If Not (System.IO.File.Exists(FName)) Then System.IO.File.WriteAllText(FName, "ModuleName/FileName; Date Time   ;    Loglevel;   Message" & Environment.NewLine)
                 End If
                 NewSW = System.IO.File.AppendText(FName)
             End If
@@ -241,6 +244,8 @@ Public Class clsLog
             WriteToEventLog(ex.Message, EventLogEntryType.Error)
             ' The error is reported to the event log and then raised again to the caller.
             Err.Raise(Err.Number, , ex.Message)
+        Finally
+            If Not (NewSW Is Nothing) Then NewSW.Close()
         End Try
     End Sub
 
@@ -261,6 +266,8 @@ Public Class clsLog
             Return True
         Catch
             Return False
+        Finally
+            eventLog.Dispose()
         End Try
     End Function
 

@@ -110,7 +110,9 @@ Public Class clsLogTests
         Assert.Equal("0123456789", File.ReadAllText(_dir & "/my.app.log"))
         Dim rolled As String = LogFiles().Single(Function(f) Path.GetFileName(f) <> "my.app.log")
         Assert.Matches("^my_[^/: .]+\.log$", Path.GetFileName(rolled))
-        Assert.Matches("^App;[^;]+;1;rolled$", File.ReadAllLines(rolled).Single())
+        Dim lines As String() = File.ReadAllLines(rolled)
+        Assert.Equal("ModuleName/FileName; Date Time   ;    Loglevel;   Message", lines(0))
+        Assert.Matches("^App;[^;]+;1;rolled$", lines.Skip(1).Single())
     End Sub
 
     <Fact>
