@@ -21,6 +21,7 @@ Public Class clsLog
 
     Dim _fileSizeLimit As Long
     Const DEFAULT_APP_NAME As String = "WGRAPP"
+    Const LOG_HEADER As String = "ModuleName/FileName; Date Time   ;    Loglevel;   Message"
     Dim _psFileName As String
     Dim _psAppName As String
     Dim _psNameSuppliedByApp As String
@@ -194,7 +195,7 @@ Public Class clsLog
                 ' another one.
                 _psFileName = FName
                 NewSW = System.IO.File.CreateText(FName)
-                NewSW.WriteLine("ModuleName/FileName; Date Time   ;    Loglevel;   Message")
+                NewSW.WriteLine(LOG_HEADER)
             Else
                 fi = New System.IO.FileInfo(FName)
                 ' The size is in bytes and the check is strict, so a file can pass the limit
@@ -213,7 +214,7 @@ Public Class clsLog
                     FName = fi.DirectoryName & "\" & newFNameApp.ToString
                     _psFileName = FName
                     ' The new file starts with the same header line as the first one.
-                    If Not (System.IO.File.Exists(FName)) Then System.IO.File.WriteAllText(FName, "ModuleName/FileName; Date Time   ;    Loglevel;   Message" & Environment.NewLine)
+                    If Not (System.IO.File.Exists(FName)) Then System.IO.File.WriteAllText(FName, LOG_HEADER & Environment.NewLine)
                 End If
                 NewSW = System.IO.File.AppendText(FName)
             End If
