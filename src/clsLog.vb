@@ -70,12 +70,12 @@ Public Class clsLog
         curGeneralSettings = Registry.LocalMachine.OpenSubKey("Software\Cypress", False)
         If curGeneralSettings Is Nothing Then
             ' Without the registry key, every level is logged.
-            _logLevel = 2
+            _logLevel = _logLevelType.MessageType
             Exit Sub
         End If
         ' A missing value compares equal to "" here, so both a missing and an empty value end
-        ' up at 2.
-        If CType(curGeneralSettings.GetValue("SMSServiceLogLevel"), String) = "" Then _logLevel = 2 : curGeneralSettings.Close() : Exit Sub
+        ' up at MessageType, which logs every level.
+        If CType(curGeneralSettings.GetValue("SMSServiceLogLevel"), String) = "" Then _logLevel = _logLevelType.MessageType : curGeneralSettings.Close() : Exit Sub
         _logLevel = CType(curGeneralSettings.GetValue("SMSServiceLogLevel"), Integer)
         curGeneralSettings.Close()
     End Sub
