@@ -124,34 +124,33 @@ Public Class clsLog
     ''' </summary>
     Private Function ResolveFileName() As String
         Dim curDirectory As String
-        Dim FileName As String
+        Dim fallbackFileName As String
         Dim DirectoryPortionOfFName As String
-        Dim tempFileName As String
+        Dim resolvedFileName As String
 
         Dim FileInfo As System.IO.FileInfo
-        Dim ex As Exception
 
         curDirectory = Environment.CurrentDirectory
         If Right(curDirectory, 1) <> "\" Then curDirectory = curDirectory & "\"
-        FileName = curDirectory & "WGRLog.txt"
-        If _psFileName = "" Then Return FileName
+        fallbackFileName = curDirectory & "WGRLog.txt"
+        If _psFileName = "" Then Return fallbackFileName
 
         If Not (System.IO.File.Exists(_psFileName)) Then
             Try
                 FileInfo = New System.IO.FileInfo(_psFileName)
                 DirectoryPortionOfFName = FileInfo.DirectoryName
                 If Not (System.IO.Directory.Exists(DirectoryPortionOfFName)) Then
-                    tempFileName = FileName
+                    resolvedFileName = fallbackFileName
                 Else
-                    tempFileName = _psFileName
+                    resolvedFileName = _psFileName
                 End If
-            Catch ex
-                tempFileName = FileName
+            Catch
+                resolvedFileName = fallbackFileName
             End Try
         Else
-            tempFileName = _psFileName
+            resolvedFileName = _psFileName
         End If
-        Return (tempFileName)
+        Return resolvedFileName
     End Function
 
     Sub Log(ByVal TextValue As String, Optional ByVal ModuleName As String = "", Optional ByVal newLogLevel As _logLevelType = _logLevelType.WarningType)
