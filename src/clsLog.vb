@@ -156,7 +156,7 @@ Public Class clsLog
     Sub Log(ByVal TextValue As String, Optional ByVal ModuleName As String = "", Optional ByVal newLogLevel As _logLevelType = _logLevelType.WarningType)
         Dim NewSW As StreamWriter
         Dim FName As String
-        Dim comp As System.IO.FileInfo
+        Dim fileInfo As System.IO.FileInfo
         Dim sp As String()
         Dim newFName As System.Text.StringBuilder
         Dim dt As String
@@ -177,19 +177,19 @@ Public Class clsLog
             FName = ResolveFileName()
 
             If Not (System.IO.File.Exists(FName)) Then
-                comp = New FileInfo(FName)
+                fileInfo = New FileInfo(FName)
                 ' Only the text before the first dot is kept, so "my.app.log" becomes "my_"
                 ' plus the current time plus ".log". Slashes, colons and spaces in the time
                 ' become underscores.
-                sp = Split(comp.Name, ".")
+                sp = Split(fileInfo.Name, ".")
                 dt = Replace(Now().ToString(), "/", "_")
                 newFName = New System.Text.StringBuilder(sp(0))
                 dt = Replace(dt, ":", "_")
                 dt = Replace(dt, " ", "_")
                 newFName.Append("_")
                 newFName.Append(dt)
-                newFName.Append(comp.Extension)
-                FName = comp.DirectoryName & "\" & newFName.ToString
+                newFName.Append(fileInfo.Extension)
+                FName = fileInfo.DirectoryName & "\" & newFName.ToString
                 ' Later calls find this stamped file and append to it instead of creating
                 ' another one.
                 _psFileName = FName
