@@ -177,7 +177,7 @@ Public Class clsLog
             FName = ResolveFileName()
 
             If Not (System.IO.File.Exists(FName)) Then
-                fileInfo = New FileInfo(FName)
+                fileInfo = New System.IO.FileInfo(FName)
                 ' Only the text before the first dot is kept, so "my.app.log" becomes "my_"
                 ' plus the current time plus ".log". Slashes, colons and spaces in the time
                 ' become underscores.
